@@ -58,7 +58,7 @@ namespace QuaroFen.MultiIso.CFReader
         /// <param name="autodetect">(Byte) 0: disabled; non-zero: enabled</param>
         /// <param name="knownReader">(Integer) Mandatory if autodetect is off; if on, this should be GENERIC_PROX_READER</param>
         /// <param name="settings">(presetSettings) Preset communication settings</param>
-        public byte RDR_OpenSingle(string commDevice, byte autodetect, short knownReader, presetSettings settings)
+        public byte RDR_OpenSingle(string commDevice, byte autodetect, short knownReader, HID_Reader.presetSettings settings)
         {
             Byte[] strByte = new Byte[15];
             strByte[0] = 0;
@@ -105,7 +105,7 @@ namespace QuaroFen.MultiIso.CFReader
         /// <param name="device">(String) port name "COMxx", "USB_HID_COMx" (where x is number of serial port), "AUTO"</param>
         /// <param name="autodetect">(Byte) 0: disabled; non-zero: enabled</param>
         /// <param name="settings">(presetSettings) Preset communication settings</param>
-        public byte RDR_OpenComm(string device, byte autodetect, presetSettings settings)
+        public byte RDR_OpenComm(string device, byte autodetect, HID_Reader.presetSettings settings)
         {
             Byte[] strByte = new Byte[15];
             strByte[0] = 0;
@@ -400,7 +400,7 @@ namespace QuaroFen.MultiIso.CFReader
         /// This function configures a reader to communicate with the system via a serial port using the RDR_COMM communication settings.
         /// </summary>
         /// <param name="settings">(readerConfig) Reader settings</param>
-        public void RDR_SetReaderConfig(ref readerConfig settings)
+        public void RDR_SetReaderConfig(ref HID_Reader.readerConfig settings)
         {
             // Here the caller's own readerConfig is passed by ref all the way through, so any
             // value the driver writes back lands in the caller's variable.
@@ -411,7 +411,7 @@ namespace QuaroFen.MultiIso.CFReader
         /// This function retrieves the current reader configuration
         /// </summary>
         /// <returns>(readerConfig) Communication settings</returns>
-        public readerConfig RDR_GetReaderConfig()
+        public HID_Reader.readerConfig RDR_GetReaderConfig()
         {
             // The configuration comes back as a struct copy. Editing it changes nothing in the
             // driver until it is passed back through RDR_SetReaderConfig.
