@@ -52,9 +52,9 @@ Public Class Form1
         ' Assignment, not append, starts a fresh log on each connect.
         txtLog.Text = "CFReader.dll Version=" + resp + vbCrLf
 
-        ' The text must be a base-10 number within Int16 range, or this throws before any port is
+        ' The text must be a base-10 number within Int32 range, or this throws before any port is
         ' opened.
-        presetSettings.baudRate = Convert.ToInt16(txtBaudrate.Text, 10)
+        presetSettings.baudRate = Convert.ToInt32(txtBaudrate.Text, 10)
         ' Binary checked gives protocol 1; ASCII, or neither button, gives 0.
         presetSettings.protocol = Convert.ToInt16(RadioButton1.Checked)
 
