@@ -1,0 +1,44 @@
+using System;
+using Xunit;
+
+namespace QuaroFen.MultiIso.CFReader.Tests
+{
+    // Only the jobs where HID_CFReader's code takes another path than HID_Reader's.
+    public class HID_CFReaderTests : IDisposable
+    {
+        readonly HID_CFReader reader = new HID_CFReader();
+
+        public void Dispose() => reader.RDR_CloseComm();
+
+        [Fact]
+        public void L3_SendsDataAsItIsAndKeepsTheReplyAsciiz()
+        {
+            Assert.Equal(1, reader.RDR_OpenSingle("SIMULATION:04A1B2C3", 0, 0, HID_ReaderTests.Settings(9600, 0)));
+            string reply = null;
+            reader.RDR_SendCommand("echo", "hello");
+            reader.RDR_GetData(ref reply);
+            Assert.Equal("hello\0\0", reply);
+            reader.RDR_SendCommandGetDataTimeout("select", "", ref reply, 100);
+            Assert.Equal("04A1B2C3\0\0", reply);
+
+            reader.RDR_OpenSingle("SIMULATION:04A1B2C3", 0, 0, HID_ReaderTests.Settings(9600, 1));
+            reader.RDR_SendCommandGetData("echo", "\x02\x0A\x1B", ref reply);
+            Assert.Equal("\x02\x0A\x1B\0\0", reply);
+            reader.RDR_SendCommand("select", "");
+            reader.RDR_GetDataTimeout(ref reply, 100);
+            Assert.Equal("\x04\x04\xA1\xB2\xC3\0\0", reply);
+        }
+
+        [Fact]
+        public void L4_ReadsTheReadersOwnConfiguration()
+        {
+            reader.RDR_OpenSingle("SIMULATION", 0, 0, HID_ReaderTests.Settings(19200, 1));
+            var config = reader.RDR_GetReaderConfig();
+            config.stationID = 9;
+            reader.RDR_SetReaderConfig(ref config);
+            config = reader.RDR_GetReaderConfig();
+            Assert.Equal((9600, 1, 9), (config.baudRate, config.protocol, config.stationID));
+            Assert.Equal(19200, reader.RDR_GetCommBaudRate());
+        }
+    }
+}
