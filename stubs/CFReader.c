@@ -15,7 +15,7 @@ unsigned char RDR_OpenSingle(const char *commDevice, unsigned char autodetect, s
         ? OKAY : 0;
 }
 
-intptr_t RDR_DetectSerialPort(char *buffer) { sim_detect_ports(buffer); return (intptr_t)buffer; }
+intptr_t RDR_DetectSerialPort(char *buffer) { sim_detect_ports(buffer, 512); return (intptr_t)buffer; }
 unsigned char RDR_GetResumeState(void) { return OKAY; }
 
 unsigned char RDR_OpenComm(const char *device, unsigned char autodetect, presetSettings *settings)

@@ -74,10 +74,11 @@ void sim_close_comm(void)
     simPort.open = 0;
 }
 
-/* Ports with a reader: zero-separated, double-zero-terminated. */
-void sim_detect_ports(char *buffer)
+/* Ports with a reader: zero-separated, double-zero-terminated, when they fit in size bytes. */
+void sim_detect_ports(char *buffer, long size)
 {
-    memcpy(buffer, "SIMULATION\0", sizeof "SIMULATION\0");
+    if (size >= (long)sizeof "SIMULATION\0")
+        memcpy(buffer, "SIMULATION\0", sizeof "SIMULATION\0");
 }
 
 void sim_set_baud(int rate)

@@ -37,7 +37,7 @@ int sim_open_comm(const char *device, unsigned char autodetect, const presetSett
 int sim_open_reader(unsigned char id);
 void sim_close_reader(void);
 void sim_close_comm(void);
-void sim_detect_ports(char *buffer);
+void sim_detect_ports(char *buffer, long size);
 void sim_set_baud(int rate);
 void sim_comm_ext(int function);
 void sim_sleep(void);
