@@ -1,6 +1,6 @@
 /* Stand-in, not the real thing: replaces the native CFReader.dll (the reader's Windows driver
- * library) and the reader itself, for 002_QuaroFenMultiIsoCFReader. It exports the functions that
- * HID_CFReader_Dll declares, over the simulated reader of sim_reader.c. Built into
+ * library) and the reader itself, for 002_QuaroFenMultiIsoCFReader. With sim_reader.c it exports the
+ * functions that HID_CFReader_Dll declares, over the simulated reader there. Built into
  * libCFReader.dll.so by stubs.targets. */
 #include <stdint.h>
 #include <string.h>
@@ -88,7 +88,6 @@ void RDR_StartTimer(void) { sim_start_timer(); }
 /* Seconds, as the bits of a float that RDR_IntToFloat turns back. */
 int RDR_GetTiming(void) { return sim_timing(1); }
 
-void RDR_IntToFloat(float *dest, int src) { memcpy(dest, &src, sizeof *dest); }
 
 unsigned char RDR_GetBinFlag(void) { return simBinFlag; }
 unsigned char RDR_GetBinProtocol(void) { return simReader.open && simReader.config.protocol == 1; }
@@ -98,8 +97,6 @@ int RDR_LoadFirmware(const unsigned char *data, int length, const char *password
     return sim_load_firmware(data, length);
 }
 
-void RDR_InitUpdateFirmware(void) { sim_init_update(); }
-
 /* 0 continue, 255 (-1) finish, 254 (-2) error */
 unsigned char RDR_UpdateFirmware(void)
 {
@@ -107,27 +104,8 @@ unsigned char RDR_UpdateFirmware(void)
     return state < 0 ? 254 : state ? 255 : 0;
 }
 
-intptr_t RDR_DESEncrypt(unsigned char options, const char *key, const unsigned char *data, int length,
-                        unsigned char *output)
-{
-    sim_des(1, options, key, data, length, output);
-    return (intptr_t)output;
-}
-
-intptr_t RDR_DESDecrypt(unsigned char options, const char *key, const unsigned char *data, int length,
-                        unsigned char *output)
-{
-    sim_des(0, options, key, data, length, output);
-    return (intptr_t)output;
-}
-
 intptr_t RDR_DESFire(unsigned char command, const char *data, char *output)
 {
     sim_desfire(command, data, output);
     return (intptr_t)output;
 }
-
-void RDR_SetDESFireSAMTimeout(unsigned char timeout) { simSamTimeout = timeout; }
-unsigned char RDR_GetDESFireSAMTimeout(void) { return simSamTimeout; }
-void RDR_SetHighBaudrates(unsigned char enable) { simHighBaudrates = enable; }
-unsigned char RDR_GetHighBaudrates(void) { return simHighBaudrates; }

@@ -1,6 +1,6 @@
 /* Stand-in, not the real thing: replaces the native Reader.Dll (the reader's Windows driver library)
- * and the reader itself, for 003_QuaroFenMultiIsoReader and 004_ReaderDllWrapper. It exports the
- * functions that their HID_Reader_Dll classes declare, over the simulated reader of sim_reader.c.
+ * and the reader itself, for 003_QuaroFenMultiIsoReader and 004_ReaderDllWrapper. With sim_reader.c
+ * it exports the functions that their HID_Reader_Dll classes declare, over the simulated reader there.
  * Handles are the addresses of the simulated port and reader; a call with any other handle, or
  * with the handle of a closed port or reader, finds nothing. Built into libReader.Dll.so by
  * stubs.targets. */
@@ -146,7 +146,6 @@ void RDR_StartTimer(intptr_t hReader) { if (READER(hReader)) sim_start_timer(); 
 
 /* Milliseconds, as the bits of a float that RDR_IntToFloat turns back. */
 int RDR_GetTiming(intptr_t hReader) { return READER(hReader) ? sim_timing(1000) : 0; }
-void RDR_IntToFloat(float *dest, int src) { memcpy(dest, &src, sizeof *dest); }
 
 unsigned char RDR_GetBinFlag(intptr_t hReader) { return READER(hReader) && simBinFlag; }
 unsigned char RDR_GetBinProtocol(intptr_t hReader) { return READER(hReader) && simReader.config.protocol == 1; }
@@ -156,27 +155,11 @@ int RDR_LoadFirmware(intptr_t hReader, const unsigned char *data, int length, co
     return READER(hReader) ? sim_load_firmware(data, length) : 0;
 }
 
-void RDR_InitUpdateFirmware(void) { sim_init_update(); }
-
 /* 0 continue, 1 finish, 254 error */
 unsigned char RDR_UpdateFirmware(intptr_t hReader)
 {
     int state = READER(hReader) ? sim_update_firmware() : -1;
     return state < 0 ? FAILED : state;
-}
-
-intptr_t RDR_DESEncrypt(unsigned char options, const char *key, const unsigned char *data, int length,
-                        unsigned char *output)
-{
-    sim_des(1, options, key, data, length, output);
-    return (intptr_t)output;
-}
-
-intptr_t RDR_DESDecrypt(unsigned char options, const char *key, const unsigned char *data, int length,
-                        unsigned char *output)
-{
-    sim_des(0, options, key, data, length, output);
-    return (intptr_t)output;
 }
 
 intptr_t RDR_DESFire(intptr_t hReader, unsigned char command, const char *data, char *output)
@@ -187,8 +170,3 @@ intptr_t RDR_DESFire(intptr_t hReader, unsigned char command, const char *data, 
         output[0] = output[1] = 0;
     return (intptr_t)output;
 }
-
-void RDR_SetDESFireSAMTimeout(unsigned char timeout) { simSamTimeout = timeout; }
-unsigned char RDR_GetDESFireSAMTimeout(void) { return simSamTimeout; }
-void RDR_SetHighBaudrates(unsigned char enable) { simHighBaudrates = enable; }
-unsigned char RDR_GetHighBaudrates(void) { return simHighBaudrates; }

@@ -1,8 +1,10 @@
 /* Stand-in, not the real thing: the one simulated serial card reader behind the stand-ins of
  * CFReader.dll (CFReader.c) and Reader.Dll (Reader.c). It holds one port with one reader; a card
- * lies on it when the port is opened as "SIMULATION:<hex UID>". DES goes through libcrypto. */
+ * lies on it when the port is opened as "SIMULATION:<hex UID>". DES goes through libcrypto.
+ * The exports that both libraries share, with one signature, stand at the end. */
 #define OPENSSL_SUPPRESS_DEPRECATED
 #include <openssl/des.h>
+#include <stdint.h>
 #include <stdio.h>
 #include <stdlib.h>
 #include <string.h>
@@ -12,7 +14,8 @@
 
 SimPort simPort = { .baudRate = 9600, .timeout = 1000 };
 SimReader simReader = { .config = { .baudRate = 9600 } };
-unsigned char simHighBaudrates, simSamTimeout, simBinFlag;
+unsigned char simBinFlag;
+static unsigned char highBaudrates, samTimeout;
 static unsigned char *firmware;
 static int firmwareLength, firmwareSent;
 
@@ -83,7 +86,7 @@ void sim_detect_ports(char *buffer, long size)
 
 void sim_set_baud(int rate)
 {
-    if ((rate == 460800 || rate == 921600) && !simHighBaudrates)
+    if ((rate == 460800 || rate == 921600) && !highBaudrates)
         return;
     simPort.baudRate = rate;
 }
@@ -194,12 +197,6 @@ int sim_load_firmware(const unsigned char *data, int length)
     return firmwareLength = length;
 }
 
-void sim_init_update(void)
-{
-    firmwareSent = 0;
-    simBinFlag = firmwareLength > 0;
-}
-
 /* Sends one block: 0 while blocks remain, 1 when the image is sent, -1 with no image or reader. */
 int sim_update_firmware(void)
 {
@@ -214,8 +211,8 @@ int sim_update_firmware(void)
 }
 
 /* DES (ECB) over the whole blocks of data; the key is 16 hex digits (options 1) or 8 characters. */
-void sim_des(int encrypt, unsigned char options, const char *key, const unsigned char *data, int length,
-             unsigned char *output)
+static void des(int encrypt, unsigned char options, const char *key, const unsigned char *data, int length,
+                unsigned char *output)
 {
     DES_cblock block = { 0 };
     DES_key_schedule schedule;
@@ -238,3 +235,31 @@ void sim_desfire(unsigned char command, const char *data, char *output)
     }
     output[strlen(output) + 1] = 0;
 }
+
+/* The exports that CFReader.dll and Reader.Dll share, with one signature. */
+
+void RDR_InitUpdateFirmware(void)
+{
+    firmwareSent = 0;
+    simBinFlag = firmwareLength > 0;
+}
+
+intptr_t RDR_DESEncrypt(unsigned char options, const char *key, const unsigned char *data, int length,
+                        unsigned char *output)
+{
+    des(1, options, key, data, length, output);
+    return (intptr_t)output;
+}
+
+intptr_t RDR_DESDecrypt(unsigned char options, const char *key, const unsigned char *data, int length,
+                        unsigned char *output)
+{
+    des(0, options, key, data, length, output);
+    return (intptr_t)output;
+}
+
+void RDR_SetDESFireSAMTimeout(unsigned char timeout) { samTimeout = timeout; }
+unsigned char RDR_GetDESFireSAMTimeout(void) { return samTimeout; }
+void RDR_SetHighBaudrates(unsigned char enable) { highBaudrates = enable; }
+unsigned char RDR_GetHighBaudrates(void) { return highBaudrates; }
+void RDR_IntToFloat(float *dest, int src) { memcpy(dest, &src, sizeof *dest); }

@@ -27,7 +27,7 @@ typedef struct {
 
 extern SimPort simPort;
 extern SimReader simReader;
-extern unsigned char simHighBaudrates, simSamTimeout, simBinFlag;
+extern unsigned char simBinFlag;
 
 #define SIM_READER_TYPE "SIMULATION NO-1"
 #define SIM_DEVICE_ID "SIMULATION-00001"
@@ -49,10 +49,7 @@ void sim_get_debug(char *buffer);
 void sim_start_timer(void);
 int sim_timing(double unitsPerSecond);
 int sim_load_firmware(const unsigned char *data, int length);
-void sim_init_update(void);
 int sim_update_firmware(void);
-void sim_des(int encrypt, unsigned char options, const char *key, const unsigned char *data, int length,
-             unsigned char *output);
 void sim_desfire(unsigned char command, const char *data, char *output);
 
 #endif
