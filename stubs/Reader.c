@@ -50,8 +50,8 @@ int RDR_GetCommTimeout(intptr_t hComm) { return COMM(hComm) ? simPort.timeout : 
 /* 0 and the device ID[16] with the firmware version[12] when a reader answers on the port. */
 unsigned char RDR_DetectReader(intptr_t hComm, char *buffer)
 {
-    strcpy(buffer, COMM(hComm) ? SIM_DEVICE_ID SIM_FIRMWARE_VERSION : "");
-    buffer[strlen(buffer) + 1] = 0;
+    const char *found = COMM(hComm) ? SIM_DEVICE_ID SIM_FIRMWARE_VERSION : "";
+    sim_put(buffer, found, strlen(found));
     return !COMM(hComm);
 }
 
@@ -74,7 +74,7 @@ intptr_t RDR_GetData(intptr_t hReader, unsigned char *buffer)
     if (READER(hReader))
         sim_get_data(buffer);
     else
-        buffer[0] = buffer[1] = 0;
+        sim_put(buffer, "", 0);
     return (intptr_t)buffer;
 }
 
@@ -138,7 +138,7 @@ intptr_t RDR_GetDebugOutput(intptr_t hReader, char *buffer)
     if (READER(hReader))
         sim_get_debug(buffer);
     else
-        buffer[0] = buffer[1] = 0;
+        sim_put(buffer, "", 0);
     return (intptr_t)buffer;
 }
 
@@ -167,6 +167,6 @@ intptr_t RDR_DESFire(intptr_t hReader, unsigned char command, const char *data, 
     if (READER(hReader))
         sim_desfire(command, data, output);
     else
-        output[0] = output[1] = 0;
+        sim_put(output, "", 0);
     return (intptr_t)output;
 }

@@ -143,27 +143,28 @@ int sim_send(const char *command, const unsigned char *data)
     return 1;
 }
 
+/* Writes length bytes and two zeros after them: the double-zero-terminated form the wrappers read. */
+void sim_put(void *buffer, const void *bytes, size_t length)
+{
+    memcpy(buffer, bytes, length);
+    ((char *)buffer)[length] = ((char *)buffer)[length + 1] = 0;
+}
+
 void sim_get_data(unsigned char *buffer)
 {
-    int length = simReader.pending ? simReader.replyLen : 0;
-    memcpy(buffer, simReader.reply, length);
-    buffer[length] = buffer[length + 1] = 0;
+    sim_put(buffer, simReader.reply, simReader.pending ? simReader.replyLen : 0);
     simReader.pending = 0;
 }
 
-/* Text of the open reader, double-zero-terminated; nothing when no reader is open. */
+/* Text of the open reader; nothing when no reader is open. */
 void sim_copy(char *buffer, const char *text)
 {
-    size_t length = simReader.open ? strlen(text) : 0;
-    memcpy(buffer, text, length);
-    buffer[length] = buffer[length + 1] = 0;
+    sim_put(buffer, text, simReader.open ? strlen(text) : 0);
 }
 
 void sim_get_debug(char *buffer)
 {
-    size_t length = strlen(simReader.log);
-    memcpy(buffer, simReader.log, length);
-    buffer[length] = buffer[length + 1] = 0;
+    sim_put(buffer, simReader.log, strlen(simReader.log));
     simReader.log[0] = 0;
 }
 

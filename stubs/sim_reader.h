@@ -4,6 +4,7 @@
 #ifndef SIM_READER_H
 #define SIM_READER_H
 
+#include <stddef.h>
 #include <time.h>
 
 /* Layouts of the wrappers' presetSettings and readerConfig structs. */
@@ -43,6 +44,7 @@ void sim_comm_ext(int function);
 void sim_sleep(void);
 char sim_wakeup(void);
 int sim_send(const char *command, const unsigned char *data);
+void sim_put(void *buffer, const void *bytes, size_t length);
 void sim_get_data(unsigned char *buffer);
 void sim_copy(char *buffer, const char *text);
 void sim_get_debug(char *buffer);

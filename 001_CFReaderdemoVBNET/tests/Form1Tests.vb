@@ -78,3 +78,20 @@ Public Class Form1Tests
         Assert.True(form.IsDisposed)
     End Sub
 End Class
+
+' Starts the program as it starts itself, and closes its window once the window is up.
+Public Class MainTests
+    <Fact>
+    Public Sub D1_MainOpensTheDemoWindow()
+        Dim title As String = Nothing
+        Dim closeWhenShown As EventHandler =
+            Sub()
+                RemoveHandler Application.Idle, closeWhenShown
+                title = Application.OpenForms(0).Text
+                Application.OpenForms(0).Close()
+            End Sub
+        AddHandler Application.Idle, closeWhenShown
+        Form1.Main()
+        Assert.Equal("CFreader VB Demo", title)
+    End Sub
+End Class
