@@ -307,7 +307,7 @@ namespace QuaroFen.MultiIso.CFReader
             strByteData[0] = 0;
 
             strByteBuf = HID_CFReader_Dll.StringToByte(command);
-            strByteData = HID_CFReader_Dll.StringToByte(data);
+            strByteData = HID_CFReader_Dll.StringToByte(data ?? "");
 
             HID_CFReader_Dll.RDR_SendCommand(strByteBuf, strByteData);
         }
@@ -344,7 +344,7 @@ namespace QuaroFen.MultiIso.CFReader
             strByteBuf[0] = 0;
 
             strByteCmd = HID_CFReader_Dll.StringToByte(command);
-            strByteData = HID_CFReader_Dll.StringToByte(data);
+            strByteData = HID_CFReader_Dll.StringToByte(data ?? "");
 
             // One native call sends the command and fills strByteBuf with the reply. That is why
             // the reply buffer is allocated before the call and converted only afterwards.
@@ -387,7 +387,7 @@ namespace QuaroFen.MultiIso.CFReader
             strByteBuf[0] = 0;
 
             strByteCmd = HID_CFReader_Dll.StringToByte(command);
-            strByteData = HID_CFReader_Dll.StringToByte(data);
+            strByteData = HID_CFReader_Dll.StringToByte(data ?? "");
 
             // This works like RDR_SendCommandGetData, but the driver waits at most timeout
             // milliseconds for the reply. The documented range is 1 to 65535.
@@ -465,11 +465,10 @@ namespace QuaroFen.MultiIso.CFReader
         /// <param name="buffer">(StringBuilder, char[22]) Device ID</param>
         public void RDR_GetDeviceID(ref string buffer)
         {
-            Byte[] strByte = new Byte[20];
+            Byte[] strByte = new Byte[22];
             strByte[0] = 0;
 
-            // The device ID is written into a 20-byte array, so the driver's output has to fit in
-            // 20 bytes including any terminator.
+            // The device ID is written into a 22-byte array, the size of the documented char[22].
             HID_CFReader_Dll.RDR_GetDeviceID(strByte);
             buffer = HID_CFReader_Dll.ByteToString(strByte);
         }
@@ -658,7 +657,7 @@ namespace QuaroFen.MultiIso.CFReader
             // The driver writes the result into strByteOutput, which this method sized. The
             // caller's output string only changes after the call returns.
             HID_CFReader_Dll.RDR_DESEncrypt(options, strByteKey, strByteData, length, strByteOutput);
-            output = HID_CFReader_Dll.ByteToString(strByteOutput);
+            output = new String(Array.ConvertAll(strByteOutput, Convert.ToChar));
         }
         
         /// <summary>
@@ -686,7 +685,7 @@ namespace QuaroFen.MultiIso.CFReader
             // The decrypted bytes are written into strByteOutput and only then converted to a
             // string for the caller.
             HID_CFReader_Dll.RDR_DESDecrypt(options, strByteKey, strByteData, length, strByteOutput);
-            output = HID_CFReader_Dll.ByteToString(strByteOutput);
+            output = new String(Array.ConvertAll(strByteOutput, Convert.ToChar));
         }
 
         /// <summary>

@@ -357,7 +357,7 @@ namespace QuaroFen.MultiIso.CFReader
 
         public void RDR_GetDeviceID(ref string buffer)
         {
-            byte[] cBuffer = new byte[20];
+            byte[] cBuffer = new byte[22];
             cBuffer[0] = 0;
 
             HID_CFReader_Dll.RDR_GetDeviceID(cBuffer);
@@ -464,9 +464,8 @@ namespace QuaroFen.MultiIso.CFReader
             cData = HID_CFReader_Dll.StringToByte(data);
             // The output buffer holds length bytes; the native routine must not write more.
             HID_CFReader_Dll.RDR_DESEncrypt(options, cKey, cData, length, cOutput);
-            // The output is read up to a double zero, so encrypted bytes containing two zeros in a
-            // row are cut short.
-            output = HID_CFReader_Dll.ByteToString(cOutput);
+            // Every one of the length bytes is kept, zeros included.
+            output = new string(Array.ConvertAll(cOutput, Convert.ToChar));
         }
 
         public void RDR_DESDecrypt(byte options, string key, string data, int length, ref string output) 
@@ -480,7 +479,7 @@ namespace QuaroFen.MultiIso.CFReader
             cKey = HID_CFReader_Dll.StringToByte(key);
             cData = HID_CFReader_Dll.StringToByte(data);
             HID_CFReader_Dll.RDR_DESDecrypt(options, cKey, cData, length, cOutput);
-            output = HID_CFReader_Dll.ByteToString(cOutput);
+            output = new string(Array.ConvertAll(cOutput, Convert.ToChar));
         }
 
         public void RDR_DESFire(byte command, string data, ref string output) 

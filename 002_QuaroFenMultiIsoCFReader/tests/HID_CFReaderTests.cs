@@ -1,4 +1,5 @@
 using System;
+using System.Text;
 using Xunit;
 
 namespace QuaroFen.MultiIso.CFReader.Tests
@@ -20,6 +21,9 @@ namespace QuaroFen.MultiIso.CFReader.Tests
             Assert.Equal("hello\0\0", reply);
             reader.RDR_SendCommandGetDataTimeout("select", "", ref reply, 100);
             Assert.Equal("04A1B2C3\0\0", reply);
+            // Null data is documented as "no data".
+            reader.RDR_SendCommandGetData("select", null, ref reply);
+            Assert.Equal("04A1B2C3\0\0", reply);
 
             reader.RDR_OpenSingle("SIMULATION:04A1B2C3", 0, 0, HID_ReaderTests.Settings(9600, 1));
             reader.RDR_SendCommandGetData("echo", "\x02\x0A\x1B", ref reply);
@@ -39,6 +43,17 @@ namespace QuaroFen.MultiIso.CFReader.Tests
             config = reader.RDR_GetReaderConfig();
             Assert.Equal((9600, 1, 9), (config.baudRate, config.protocol, config.stationID));
             Assert.Equal(19200, reader.RDR_GetCommBaudRate());
+        }
+
+        [Fact]
+        public void L7_KeepsZeroBytesInCipherAndPlainText()
+        {
+            byte[] key = Encoding.ASCII.GetBytes("secretk8");
+            string cipher = null, plain = null;
+            reader.RDR_DESEncrypt(2, "secretk8", "pw022431", 8, ref cipher);
+            Assert.Equal(HID_ReaderTests.Des(key, "pw022431"), cipher);
+            reader.RDR_DESDecrypt(2, "secretk8", HID_ReaderTests.Des(key, "AB\0\0CDEF"), 8, ref plain);
+            Assert.Equal("AB\0\0CDEF", plain);
         }
     }
 }

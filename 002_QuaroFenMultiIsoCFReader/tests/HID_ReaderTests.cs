@@ -199,6 +199,11 @@ namespace QuaroFen.MultiIso.CFReader.Tests
             Assert.Equal(Des(Encoding.ASCII.GetBytes("secretk8"), "8 bytes!"), cipher);
             reader.RDR_DESDecrypt(2, "secretk8", cipher, 8, ref plain);
             Assert.Equal("8 bytes!", plain);
+            // Cipher and plain text may hold two zero bytes in a row; both come back whole.
+            reader.RDR_DESEncrypt(2, "secretk8", "pw022431", 8, ref cipher);
+            Assert.Equal(Des(Encoding.ASCII.GetBytes("secretk8"), "pw022431"), cipher);
+            reader.RDR_DESDecrypt(2, "secretk8", Des(Encoding.ASCII.GetBytes("secretk8"), "AB\0\0CDEF"), 8, ref plain);
+            Assert.Equal("AB\0\0CDEF", plain);
 
             Open(Port);
             string output = null;
