@@ -92,7 +92,7 @@ namespace QuaroFen.MultiIso.Reader
             // The native call fills a null-delimited, double-null-terminated list. ByteToString in
             // char format turns it into space-separated names and stops at the double null. The
             // native return value is discarded, and this method always reports '1'.
-            HID_Reader_Dll.RDR_DetectSerialPort(outputData, retBufferLen);
+            HID_Reader_Dll.RDR_DetectSerialPort(outputData, Math.Min(retBufferLen, outputData.Length));
 
             // The list is formatted with OutputFormat, so in "hexa" mode the names arrive as hex
             // with "00" separators.
@@ -341,8 +341,8 @@ namespace QuaroFen.MultiIso.Reader
             // In binary mode data must already be hex text. It gets a one-byte length prefix
             // counting bytes, not digits: "A1B2C3" becomes "03A1B2C3". More than 510 hex digits
             // (over 255 bytes) makes Convert.ToByte throw OverflowException. A null data string
-            // throws at data.Length.
-            if (m_IsBinaryProtocol && data.Length > 0)
+            // is sent as no data, like an empty one.
+            if (m_IsBinaryProtocol && !String.IsNullOrEmpty(data))
                 data = Convert.ToByte(data.Length / 2).ToString("X2") + data;
             else
             {
@@ -350,7 +350,7 @@ namespace QuaroFen.MultiIso.Reader
                 // shared HexStringToByte call below restores the same ASCII bytes plus a
                 // terminator. "AB" becomes "4142" and then { 0x41, 0x42, 0x00 }. Non-ASCII chars
                 // become '?' through Encoding.ASCII.
-                byteData = System.Text.Encoding.ASCII.GetBytes(data);
+                byteData = System.Text.Encoding.ASCII.GetBytes(data ?? "");
                 data = "";
                 foreach (Byte endByte in byteData)
                     data += endByte.ToString("X2");
@@ -408,14 +408,14 @@ namespace QuaroFen.MultiIso.Reader
             byte[] byteData;
 
             // Same framing as RDR_SendCommand: a hex byte-count prefix in binary mode, with the
-            // same 255-byte limit and the same exception on null data.
-            if (m_IsBinaryProtocol && data.Length > 0)
+            // same 255-byte limit, and null data is sent as no data.
+            if (m_IsBinaryProtocol && !String.IsNullOrEmpty(data))
                 data = Convert.ToByte(data.Length / 2).ToString("X2") + data;
             else
             {
                 // ASCII text, or empty binary data, goes out as its ASCII bytes through the hex
                 // round trip below.
-                byteData = System.Text.Encoding.ASCII.GetBytes(data);
+                byteData = System.Text.Encoding.ASCII.GetBytes(data ?? "");
                 data = "";
                 foreach (Byte endByte in byteData)
                     data += endByte.ToString("X2");
@@ -483,11 +483,11 @@ namespace QuaroFen.MultiIso.Reader
             byte[] byteData;
 
             // Hex length prefix in binary mode; data over 255 bytes throws OverflowException.
-            if (m_IsBinaryProtocol && data.Length > 0)
+            if (m_IsBinaryProtocol && !String.IsNullOrEmpty(data))
                 data = Convert.ToByte(data.Length / 2).ToString("X2") + data;
             else
             {
-                byteData = System.Text.Encoding.ASCII.GetBytes(data);
+                byteData = System.Text.Encoding.ASCII.GetBytes(data ?? "");
                 data = "";
                 foreach (Byte endByte in byteData)
                     data += endByte.ToString("X2");
@@ -783,10 +783,10 @@ namespace QuaroFen.MultiIso.Reader
             inputData = HID_Reader_Dll.StringToByte(data);
             // The native call writes length bytes into outputData.
             HID_Reader_Dll.RDR_DESEncrypt(options, keyData, inputData, length, outputData);
-            // The cipher output is formatted with ByteToString, so in "char" mode each single zero
-            // byte shows as a space and the output stops at two zeros in a row. In "hexa" mode it
-            // also stops at two zeros, and the first of the pair is removed.
-            output = HID_Reader_Dll.ByteToString(outputData, m_format);
+            // All length bytes of the cipher are formatted, zeros included: as hex digits in
+            // "hexa" mode, else as the chars of the same codes.
+            output = m_format == "hexa" ? BitConverter.ToString(outputData).Replace("-", "")
+                : new String(Array.ConvertAll(outputData, Convert.ToChar));
         }
 
         /**
@@ -807,9 +807,9 @@ namespace QuaroFen.MultiIso.Reader
             // The data passed in is the string's 8-bit char codes, so ciphertext must be given as
             // chars, not hex text.
             HID_Reader_Dll.RDR_DESDecrypt(options, keyData, inputData, length, outputData);
-            // Decrypted output ends at the first pair of zero bytes when formatted, as with
-            // encryption.
-            output = HID_Reader_Dll.ByteToString(outputData, m_format); 
+            // All length bytes are formatted, as with encryption.
+            output = m_format == "hexa" ? BitConverter.ToString(outputData).Replace("-", "")
+                : new String(Array.ConvertAll(outputData, Convert.ToChar));
         }
 
         /**

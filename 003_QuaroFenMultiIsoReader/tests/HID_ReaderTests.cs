@@ -120,6 +120,23 @@ namespace QuaroFen.MultiIso.Reader.Tests
         }
 
         [Fact]
+        public void L3_SendsNullDataAsNoData()
+        {
+            string reply = null;
+            foreach (int protocol in new[] { 0, 1 })
+            {
+                Open(Port, protocol);
+                reader.RDR_SendCommand(hReader, "select", null);
+                reader.RDR_GetData(hReader, ref reply);
+                Assert.Equal("04A1B2C3", reply);
+                reader.RDR_SendCommandGetData(hReader, "select", null, ref reply);
+                Assert.Equal("04A1B2C3", reply);
+                reader.RDR_SendCommandGetDataTimeout(hReader, "select", null, ref reply, 100);
+                Assert.Equal("04A1B2C3", reply);
+            }
+        }
+
+        [Fact]
         public void L4_ReportsTheReadersIdentityInCharOrHexaAndKeepsItsConfiguration()
         {
             string text = null;
