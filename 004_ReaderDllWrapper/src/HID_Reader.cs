@@ -18,7 +18,7 @@ namespace ReaderDllWrapper
          * description: initializes a single reader
          * 
          * params:
-         * hComm: communication handle (see RDR_OpenComm)
+         * hComm: returning communication handle (see RDR_OpenComm)
          * hReader: returning Reader-Handle
          * commDevice: COM3 .. COM99, USB, LAN, AUTODETECT (RDR_OpenComm is skipped in that case), SIMULATION
          * autodetect: see DLL documentation
@@ -28,7 +28,7 @@ namespace ReaderDllWrapper
          * return: RDR_RESULT_SUCCESS or RDR_RESULT_FAILED
          */
         [DllImport("Reader.Dll")]
-        public static extern byte RDR_OpenSingle(IntPtr hComm, IntPtr hReader, byte[] commDevice,
+        public static extern byte RDR_OpenSingle(ref IntPtr hComm, ref IntPtr hReader, byte[] commDevice,
             byte autodetect, Int16 knownReader, ref HID_Reader.presetSettings settings);
 
         /*
@@ -694,7 +694,7 @@ namespace ReaderDllWrapper
          * description:     initializes one single reader
          * 
          * parameter:
-         * hComm:           handle to communication port (see RDR_OpenComm)
+         * hComm:           return value: handle to communication port (see RDR_OpenComm)
          * hReader:         return value: reader handle
          * commDevice:      COM1 .. COM99, USB, LAN, AUTODETECT (ignores the ocmmunication handle, so RDR_OpenComm is skipped in that case), SIMULATION
          * autodetect:      see RDR_OpenComm documentation
@@ -703,7 +703,7 @@ namespace ReaderDllWrapper
          *                  
          * return:          result of function
          */
-        public byte RDR_OpenSingle(IntPtr hComm, IntPtr hReader, string commDevice, byte autodetect,
+        public byte RDR_OpenSingle(ref IntPtr hComm, ref IntPtr hReader, string commDevice, byte autodetect,
             Int16 knownReader, presetSettings settings)
         {
             // The returned array from StringToByte replaces this buffer, so the device name's own
@@ -713,7 +713,7 @@ namespace ReaderDllWrapper
             device = HID_Reader_Dll.StringToByte(commDevice);
             // settings is a by-value copy, so any values the native side writes into it are not
             // visible to the caller.
-            return HID_Reader_Dll.RDR_OpenSingle(hComm, hReader, device, autodetect, knownReader, ref settings);
+            return HID_Reader_Dll.RDR_OpenSingle(ref hComm, ref hReader, device, autodetect, knownReader, ref settings);
         }
 
         /*
@@ -728,10 +728,10 @@ namespace ReaderDllWrapper
         public char RDR_DetectSerialPort(ref string buffer, long retBufferLen)
         {
             // 514 bytes is the buffer actually handed to the native call, whatever retBufferLen
-            // says. The caller's length is forwarded unchanged.
+            // says, so the length forwarded is at most 514.
             byte[] ret = new byte[514];
             ret[0] = 0x00;
-            HID_Reader_Dll.RDR_DetectSerialPort(ret, retBufferLen);
+            HID_Reader_Dll.RDR_DetectSerialPort(ret, Math.Min(retBufferLen, ret.Length));
             // Port names come back as hex text of their bytes, cut at the first zero byte.
             buffer = HID_Reader_Dll.ByteToString(ret);
             // The native result is discarded, so this always returns '1', regardless of what was
@@ -1052,9 +1052,9 @@ namespace ReaderDllWrapper
          * command:         command that shall be sent to the reader
          * data:            data parameter that belongs to the command, can also be empty, but must be terminated with 0x00
          *                  
-         * return:          no explicit result value is returned
+         * return:          0x00 RDR_RESULT_SUCCESS, 0x01 RDR_RESULT_FAILED
          */
-        public void RDR_SendCommand(IntPtr hReader, string command, string data)
+        public int RDR_SendCommand(IntPtr hReader, string command, string data)
         {
             // Only the arrays built by StringToByte below are passed to the native call. Each is
             // sized to its string plus the terminator.
@@ -1064,8 +1064,7 @@ namespace ReaderDllWrapper
             ret2[0] = 0x00;
             ret1 = HID_Reader_Dll.StringToByte(command);
             ret2 = HID_Reader_Dll.StringToByte(data);
-            // The native success or failure code is not returned to the caller.
-            HID_Reader_Dll.RDR_SendCommand(hReader, ret1, ret2);
+            return HID_Reader_Dll.RDR_SendCommand(hReader, ret1, ret2);
         }
 
         /*
@@ -1509,9 +1508,8 @@ namespace ReaderDllWrapper
 
             // The native function writes its result into ret3, which holds exactly length bytes.
             HID_Reader_Dll.RDR_DESEncrypt(options, ret1, ret2, length, ret3);
-            // The output is cut at the first zero byte, so the text can hold fewer than length
-            // bytes.
-            output = HID_Reader_Dll.ByteToString(ret3);
+            // Every one of the length bytes is given, zeros included, in ByteToString's form.
+            output = string.Concat(Array.ConvertAll(ret3, b => b.ToString("x") + " "));
         }
 
         /*
@@ -1543,8 +1541,8 @@ namespace ReaderDllWrapper
             ret2 = HID_Reader_Dll.StringToByte(data);
 
             HID_Reader_Dll.RDR_DESDecrypt(options, ret1, ret2, length, ret3);
-            // A decrypted byte of 0x00 ends the returned text at that byte.
-            output = HID_Reader_Dll.ByteToString(ret3);
+            // Every one of the length bytes is given, zeros included, as in RDR_DESEncrypt.
+            output = string.Concat(Array.ConvertAll(ret3, b => b.ToString("x") + " "));
         }
 
         /*

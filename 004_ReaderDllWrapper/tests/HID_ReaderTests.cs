@@ -1,6 +1,5 @@
 using System;
 using System.Linq;
-using System.Runtime.InteropServices;
 using System.Security.Cryptography;
 using System.Text;
 using System.Threading;
@@ -12,20 +11,13 @@ namespace ReaderDllWrapper.Tests
     {
         const string Port = "SIMULATION:04A1B2C3";
         readonly HID_Reader reader = new HID_Reader();
-        readonly IntPtr handles = Marshal.AllocHGlobal(2 * IntPtr.Size);
         IntPtr hComm, hReader;
 
         static HID_Reader.presetSettings Settings(int baudRate, int protocol) =>
             new HID_Reader.presetSettings { baudRate = baudRate, protocol = protocol };
 
-        // RDR_OpenSingle writes both handles through the pointers it is given.
-        byte Open(string port, int protocol = 0, byte autodetect = 0)
-        {
-            byte result = reader.RDR_OpenSingle(handles, handles + IntPtr.Size, port, autodetect, 0, Settings(9600, protocol));
-            hComm = Marshal.ReadIntPtr(handles);
-            hReader = Marshal.ReadIntPtr(handles, IntPtr.Size);
-            return result;
-        }
+        byte Open(string port, int protocol = 0, byte autodetect = 0) =>
+            reader.RDR_OpenSingle(ref hComm, ref hReader, port, autodetect, 0, Settings(9600, protocol));
 
         // The wrapper's form of a reply: each byte in lowercase hex with no padding, then a space.
         static string Hex(string text) => string.Concat(text.Select(c => ((byte)c).ToString("x") + " "));
@@ -37,11 +29,7 @@ namespace ReaderDllWrapper.Tests
             return reply;
         }
 
-        public void Dispose()
-        {
-            reader.RDR_CloseComm(hComm);
-            Marshal.FreeHGlobal(handles);
-        }
+        public void Dispose() => reader.RDR_CloseComm(hComm);
 
         [Fact]
         public void L1_OpensAndClosesThePortAndItsReader()
@@ -49,7 +37,6 @@ namespace ReaderDllWrapper.Tests
             string ports = null, reply = null;
             Assert.Equal('1', reader.RDR_DetectSerialPort(ref ports, 514));
             Assert.Equal(Hex("SIMULATION"), ports);
-            Assert.Equal(1, reader.RDR_OpenSingle(IntPtr.Zero, IntPtr.Zero, Port, 0, 0, Settings(9600, 0)));
             Assert.Equal(1, Open(Port));
             Assert.NotEqual(IntPtr.Zero, hReader);
             reader.RDR_CloseComm(hComm);
@@ -201,12 +188,17 @@ namespace ReaderDllWrapper.Tests
         {
             using var des = DES.Create();
             des.Key = Encoding.ASCII.GetBytes("secretk8");
-            string expected = Encoding.Latin1.GetString(des.EncryptEcb(Encoding.ASCII.GetBytes("8 bytes!"), PaddingMode.None));
+            string Des(string data) => Encoding.Latin1.GetString(des.EncryptEcb(Encoding.Latin1.GetBytes(data), PaddingMode.None));
             string cipher = null, plain = null;
             reader.RDR_DESEncrypt(2, "secretk8", "8 bytes!", 8, ref cipher);
-            Assert.Equal(Hex(expected), cipher);
-            reader.RDR_DESDecrypt(2, "secretk8", expected, 8, ref plain);
+            Assert.Equal(Hex(Des("8 bytes!")), cipher);
+            reader.RDR_DESDecrypt(2, "secretk8", Des("8 bytes!"), 8, ref plain);
             Assert.Equal(Hex("8 bytes!"), plain);
+            // Cipher and plain text may hold zero bytes; every byte of both comes back.
+            reader.RDR_DESEncrypt(2, "secretk8", "pw022431", 8, ref cipher);
+            Assert.Equal(Hex(Des("pw022431")), cipher);
+            reader.RDR_DESDecrypt(2, "secretk8", Des("AB\0\0CDEF"), 8, ref plain);
+            Assert.Equal(Hex("AB\0\0CDEF"), plain);
 
             Open(Port);
             string output = null;
