@@ -192,17 +192,18 @@ namespace QuaroFen.MultiIso.CFReader.Tests
         [Fact]
         public void L7_EncryptsWithDotNetsDesAndDecryptsBack()
         {
+            byte[] key = Encoding.ASCII.GetBytes("secretk8");
             string cipher = null, plain = null;
             reader.RDR_DESEncrypt(1, "0123456789ABCDEF", "8 bytes!", 8, ref cipher);
             Assert.Equal(Des(Convert.FromHexString("0123456789ABCDEF"), "8 bytes!"), cipher);
             reader.RDR_DESEncrypt(2, "secretk8", "8 bytes!", 8, ref cipher);
-            Assert.Equal(Des(Encoding.ASCII.GetBytes("secretk8"), "8 bytes!"), cipher);
+            Assert.Equal(Des(key, "8 bytes!"), cipher);
             reader.RDR_DESDecrypt(2, "secretk8", cipher, 8, ref plain);
             Assert.Equal("8 bytes!", plain);
             // Cipher and plain text may hold two zero bytes in a row; both come back whole.
             reader.RDR_DESEncrypt(2, "secretk8", "pw022431", 8, ref cipher);
-            Assert.Equal(Des(Encoding.ASCII.GetBytes("secretk8"), "pw022431"), cipher);
-            reader.RDR_DESDecrypt(2, "secretk8", Des(Encoding.ASCII.GetBytes("secretk8"), "AB\0\0CDEF"), 8, ref plain);
+            Assert.Equal(Des(key, "pw022431"), cipher);
+            reader.RDR_DESDecrypt(2, "secretk8", Des(key, "AB\0\0CDEF"), 8, ref plain);
             Assert.Equal("AB\0\0CDEF", plain);
 
             Open(Port);
