@@ -34,7 +34,7 @@ Public Class Form1Tests
     End Sub
 
     <Fact>
-    Public Sub D2_ConnectInBinaryWithAutoShowsTheReadersOwnSettings()
+    Public Sub ConnectInBinaryWithAutoShowsTheReadersOwnSettings()
         form.Controls("txtBaudrate").Text = "38400"
         Connect("SIMULATION:04A1B2C3", binary:=True, auto:=True)
         ' The library's ASCIIZ-style strings end in zeros, where the text box ends each line.
@@ -44,27 +44,27 @@ Public Class Form1Tests
     End Sub
 
     <Fact>
-    Public Sub D2_APortWithNoReaderDoesNotConnect()
+    Public Sub APortWithNoReaderDoesNotConnect()
         Connect("Com1")
         Assert.EndsWith("stand-in 1.0Unable to connect..", Log())
     End Sub
 
     <Fact>
-    Public Sub D3_ReadAppendsTheCardsUid()
+    Public Sub ReadAppendsTheCardsUid()
         Connect("SIMULATION:04A1B2C3")
         Click("Button2")
         Assert.EndsWith("Station ID=0" & vbCrLf & vbCrLf & "04A1B2C3", Log())
     End Sub
 
     <Fact>
-    Public Sub D3_ReadWithNoCardAppendsNothing()
+    Public Sub ReadWithNoCardAppendsNothing()
         Connect("SIMULATION", binary:=True)
         Click("Button2")
         Assert.EndsWith("Station ID=0" & vbCrLf & vbCrLf, Log())
     End Sub
 
     <Fact>
-    Public Sub D4_DisconnectClosesTheReader()
+    Public Sub DisconnectClosesTheReader()
         Connect("SIMULATION:04A1B2C3")
         Click("Button3")
         Assert.Equal(vbCrLf & "Reader disconnected" & vbCrLf, Log())
@@ -73,7 +73,7 @@ Public Class Form1Tests
     End Sub
 
     <Fact>
-    Public Sub D5_FileExitClosesTheWindow()
+    Public Sub FileExitClosesTheWindow()
         form.Menu.MenuItems(0).MenuItems(0).PerformClick()
         Assert.True(form.IsDisposed)
     End Sub
@@ -82,7 +82,7 @@ End Class
 ' Starts the program as it starts itself, and closes its window once the window is up.
 Public Class MainTests
     <Fact>
-    Public Sub D1_MainOpensTheDemoWindow()
+    Public Sub MainOpensTheDemoWindow()
         Dim title As String = Nothing
         Dim closeWhenShown As EventHandler =
             Sub()

@@ -4,7 +4,7 @@ using Xunit;
 
 namespace QuaroFen.MultiIso.CFReader.Tests
 {
-    // Only the jobs where HID_CFReader's code takes another path than HID_Reader's.
+    // Only the cases where HID_CFReader's code takes another path than HID_Reader's.
     public class HID_CFReaderTests : IDisposable
     {
         readonly HID_CFReader reader = new HID_CFReader();
@@ -12,7 +12,7 @@ namespace QuaroFen.MultiIso.CFReader.Tests
         public void Dispose() => reader.RDR_CloseComm();
 
         [Fact]
-        public void L3_SendsDataAsItIsAndKeepsTheReplyAsciiz()
+        public void SendsDataAsItIsAndKeepsTheReplyAsciiz()
         {
             Assert.Equal(1, reader.RDR_OpenSingle("SIMULATION:04A1B2C3", 0, 0, HID_ReaderTests.Settings(9600, 0)));
             string reply = null;
@@ -34,7 +34,7 @@ namespace QuaroFen.MultiIso.CFReader.Tests
         }
 
         [Fact]
-        public void L4_ReadsTheReadersOwnConfiguration()
+        public void ReadsTheReadersOwnConfiguration()
         {
             reader.RDR_OpenSingle("SIMULATION", 0, 0, HID_ReaderTests.Settings(19200, 1));
             var config = reader.RDR_GetReaderConfig();
@@ -46,7 +46,7 @@ namespace QuaroFen.MultiIso.CFReader.Tests
         }
 
         [Fact]
-        public void L7_KeepsZeroBytesInCipherAndPlainText()
+        public void KeepsZeroBytesInCipherAndPlainText()
         {
             byte[] key = Encoding.ASCII.GetBytes("secretk8");
             string cipher = null, plain = null;

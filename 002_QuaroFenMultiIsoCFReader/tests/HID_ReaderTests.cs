@@ -34,7 +34,7 @@ namespace QuaroFen.MultiIso.CFReader.Tests
         }
 
         [Fact]
-        public void L1_OpensAndClosesThePortAndItsReader()
+        public void OpensAndClosesThePortAndItsReader()
         {
             string ports = null, reply = null;
             reader.RDR_DetectSerialPort(ref ports);
@@ -57,7 +57,7 @@ namespace QuaroFen.MultiIso.CFReader.Tests
         }
 
         [Fact]
-        public void L2_KeepsPortSettingsAndSleepsAndWakesTheReader()
+        public void KeepsPortSettingsAndSleepsAndWakesTheReader()
         {
             Open(Port);
             reader.RDR_SetCommProtocol(1);
@@ -98,7 +98,7 @@ namespace QuaroFen.MultiIso.CFReader.Tests
         }
 
         [Fact]
-        public void L3_SendsCommandsAndGetsRepliesInAsciiProtocol()
+        public void SendsCommandsAndGetsRepliesInAsciiProtocol()
         {
             Open(Port, protocol: 0);
             string reply = null;
@@ -113,7 +113,7 @@ namespace QuaroFen.MultiIso.CFReader.Tests
         }
 
         [Fact]
-        public void L3_FramesBinaryDataAndDropsTheReplysLengthByte()
+        public void FramesBinaryDataAndDropsTheReplysLengthByte()
         {
             Open(Port, protocol: 1);
             Assert.Equal("04A1B2C3", Select());
@@ -126,7 +126,7 @@ namespace QuaroFen.MultiIso.CFReader.Tests
         }
 
         [Fact]
-        public void L4_ReportsTheReadersIdentityAndKeepsItsConfiguration()
+        public void ReportsTheReadersIdentityAndKeepsItsConfiguration()
         {
             string text = null;
             reader.RDR_GetDLLVersionStr(ref text);
@@ -154,7 +154,7 @@ namespace QuaroFen.MultiIso.CFReader.Tests
         }
 
         [Fact]
-        public void L5_LogsCommandsAndRepliesAndMeasuresTime()
+        public void LogsCommandsAndRepliesAndMeasuresTime()
         {
             Open(Port, protocol: 1);
             Assert.Equal(1, reader.RDR_GetBinProtocol());
@@ -175,7 +175,7 @@ namespace QuaroFen.MultiIso.CFReader.Tests
         }
 
         [Fact]
-        public void L6_UpdatesFirmwareBlockByBlock()
+        public void UpdatesFirmwareBlockByBlock()
         {
             Open(Port);
             string image = new string('F', 100);
@@ -190,7 +190,7 @@ namespace QuaroFen.MultiIso.CFReader.Tests
         }
 
         [Fact]
-        public void L7_EncryptsWithDotNetsDesAndDecryptsBack()
+        public void EncryptsWithDotNetsDesAndDecryptsBack()
         {
             byte[] key = Encoding.ASCII.GetBytes("secretk8");
             string cipher = null, plain = null;

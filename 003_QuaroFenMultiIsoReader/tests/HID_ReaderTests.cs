@@ -28,7 +28,7 @@ namespace QuaroFen.MultiIso.Reader.Tests
         public void Dispose() => reader.RDR_CloseComm(hComm);
 
         [Fact]
-        public void L1_OpensAndClosesThePortAndItsReader()
+        public void OpensAndClosesThePortAndItsReader()
         {
             string ports = null, reply = null;
             Assert.Equal('1', reader.RDR_DetectSerialPort(ref ports, 1024));
@@ -52,7 +52,7 @@ namespace QuaroFen.MultiIso.Reader.Tests
         }
 
         [Fact]
-        public void L2_KeepsPortSettingsAndSleepsAndWakesTheReader()
+        public void KeepsPortSettingsAndSleepsAndWakesTheReader()
         {
             Open(Port);
             reader.RDR_SetCommProtocol(hComm, 1);
@@ -91,7 +91,7 @@ namespace QuaroFen.MultiIso.Reader.Tests
         }
 
         [Fact]
-        public void L3_SendsCommandsAndGetsRepliesInAsciiProtocol()
+        public void SendsCommandsAndGetsRepliesInAsciiProtocol()
         {
             Open(Port, protocol: 0);
             string reply = null;
@@ -106,7 +106,7 @@ namespace QuaroFen.MultiIso.Reader.Tests
         }
 
         [Fact]
-        public void L3_FramesBinaryDataAndDropsTheReplysLengthByte()
+        public void FramesBinaryDataAndDropsTheReplysLengthByte()
         {
             Open(Port, protocol: 1);
             reader.OutputFormat = "char";
@@ -120,7 +120,7 @@ namespace QuaroFen.MultiIso.Reader.Tests
         }
 
         [Fact]
-        public void L3_SendsNullDataAsNoData()
+        public void SendsNullDataAsNoData()
         {
             string reply = null;
             foreach (int protocol in new[] { 0, 1 })
@@ -137,7 +137,7 @@ namespace QuaroFen.MultiIso.Reader.Tests
         }
 
         [Fact]
-        public void L4_ReportsTheReadersIdentityInCharOrHexaAndKeepsItsConfiguration()
+        public void ReportsTheReadersIdentityInCharOrHexaAndKeepsItsConfiguration()
         {
             string text = null;
             reader.RDR_GetDLLVersionStr(ref text);
@@ -167,7 +167,7 @@ namespace QuaroFen.MultiIso.Reader.Tests
         }
 
         [Fact]
-        public void L5_LogsCommandsAndRepliesAndMeasuresTime()
+        public void LogsCommandsAndRepliesAndMeasuresTime()
         {
             Open(Port, protocol: 1);
             Assert.Equal(1, reader.RDR_GetBinProtocol(hReader));
@@ -188,7 +188,7 @@ namespace QuaroFen.MultiIso.Reader.Tests
         }
 
         [Fact]
-        public void L6_UpdatesFirmwareBlockByBlock()
+        public void UpdatesFirmwareBlockByBlock()
         {
             Open(Port);
             string image = new string('F', 100);
@@ -203,7 +203,7 @@ namespace QuaroFen.MultiIso.Reader.Tests
         }
 
         [Fact]
-        public void L7_EncryptsWithDotNetsDesAndDecryptsBack()
+        public void EncryptsWithDotNetsDesAndDecryptsBack()
         {
             using var des = DES.Create();
             des.Key = Convert.FromHexString("0123456789ABCDEF");

@@ -32,7 +32,7 @@ namespace ReaderDllWrapper.Tests
         public void Dispose() => reader.RDR_CloseComm(hComm);
 
         [Fact]
-        public void L1_OpensAndClosesThePortAndItsReader()
+        public void OpensAndClosesThePortAndItsReader()
         {
             string ports = null, reply = null;
             Assert.Equal('1', reader.RDR_DetectSerialPort(ref ports, 514));
@@ -55,7 +55,7 @@ namespace ReaderDllWrapper.Tests
         }
 
         [Fact]
-        public void L2_KeepsPortSettingsAndSleepsAndWakesTheReader()
+        public void KeepsPortSettingsAndSleepsAndWakesTheReader()
         {
             Open(Port);
             reader.RDR_SetCommProtocol(hComm, 1);
@@ -94,7 +94,7 @@ namespace ReaderDllWrapper.Tests
         }
 
         [Fact]
-        public void L3_SendsCommandsAndGetsRepliesInAsciiProtocol()
+        public void SendsCommandsAndGetsRepliesInAsciiProtocol()
         {
             Open(Port, protocol: 0);
             string reply = null;
@@ -109,7 +109,7 @@ namespace ReaderDllWrapper.Tests
         }
 
         [Fact]
-        public void L3_SendsBinaryDataAsItIsAndKeepsTheReplysLengthByte()
+        public void SendsBinaryDataAsItIsAndKeepsTheReplysLengthByte()
         {
             Open(Port, protocol: 1);
             Assert.Equal("4 4 a1 b2 c3 ", Select());
@@ -122,7 +122,7 @@ namespace ReaderDllWrapper.Tests
         }
 
         [Fact]
-        public void L4_ReportsTheReadersIdentityAndKeepsItsConfiguration()
+        public void ReportsTheReadersIdentityAndKeepsItsConfiguration()
         {
             string text = null;
             reader.RDR_GetDLLVersionStr(ref text);
@@ -148,7 +148,7 @@ namespace ReaderDllWrapper.Tests
         }
 
         [Fact]
-        public void L5_LogsCommandsAndRepliesAndMeasuresTime()
+        public void LogsCommandsAndRepliesAndMeasuresTime()
         {
             Open(Port, protocol: 1);
             Assert.Equal(1, reader.RDR_GetBinProtocol(hReader));
@@ -169,7 +169,7 @@ namespace ReaderDllWrapper.Tests
         }
 
         [Fact]
-        public void L6_UpdatesFirmwareBlockByBlock()
+        public void UpdatesFirmwareBlockByBlock()
         {
             Open(Port);
             string image = new string('F', 100);
@@ -184,7 +184,7 @@ namespace ReaderDllWrapper.Tests
         }
 
         [Fact]
-        public void L7_EncryptsWithDotNetsDesAndDecryptsBack()
+        public void EncryptsWithDotNetsDesAndDecryptsBack()
         {
             using var des = DES.Create();
             des.Key = Encoding.ASCII.GetBytes("secretk8");
